@@ -8,8 +8,7 @@ Imports Microsoft.Office.Interop.Access.Dao
 ''' LDT Scriptfile (LDS).
 ''' </summary>
 ''' <remarks></remarks>
-<ComClass(LDScript.ClassId, LDScript.InterfaceId, LDScript.EventsId), System.Runtime.InteropServices.ClassInterface( _
-    ClassInterfaceType.None)> _
+<ComClass(LDScript.ClassId, LDScript.InterfaceId, LDScript.EventsId)> _
 Public Class LDScript
 
 
