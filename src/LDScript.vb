@@ -114,6 +114,7 @@ GetVar_Error:
     Public Function OpenScript(ByVal FileName As String) As Short
         On Error GoTo Open_Error
         Call m_error.Reset_Renamed()
+        m_needUpgrade = False
         m_db = UpgradeSupport.DAODBEngine_definst.Workspaces(0).OpenDatabase(FileName)
         If ReadScriptInfo() = Ret_ERROR Then GoTo Open_Error
         If ReadVariables() = Ret_ERROR Then GoTo Open_Error
@@ -134,7 +135,7 @@ GetVar_Error:
                 UpgradeDatabase()
             End If
         End If
-        Call m_db.Close()
+        If Not (m_db Is Nothing) Then Call m_db.Close()
         m_db = Nothing
         OpenScript = Ret_OK
         Exit Function
@@ -392,6 +393,7 @@ Err_ReadScriptInfo:
         Call AddFieldToInfoTable()
         Call ChangeDataTypeInVariablesTable()
         Call ChangeDataTypeInSimDataTable()
+        Call m_db.Close()
         Call Save()
         UpgradeDatabase = True
         Exit Function
