@@ -24,6 +24,7 @@ Public Class LDCatalog
 		m_error.Reset_Renamed()
 		
 		Dim fl As String
+		Dim failures As String = ""
 		
 		' Any error raised while loading, including a duplicate UID from AddScript, jumps here.
 		' Loading then stops and the function returns -1.
@@ -38,11 +39,13 @@ Public Class LDCatalog
 			' The path being loaded is stored first, so the message built at initialized names the
 			' file that failed.
 			m_error.SetErrStr((path & "\" & fl))
-			Call ProcessFile((path & "\" & fl))
+			If ProcessFile((path & "\" & fl)) <> 0 Then failures = failures & m_error.ErrMsg & vbCrLf
 			' Dir without arguments continues the search started above and returns "" after the
 			' last match.
 			fl = Dir
 		Loop 
+		' The next file's path replaces a failed file's error, so the errors are gathered and kept.
+		If Len(failures) > 0 Then m_error.SetErrStr(failures)
 		
 		Return 0
 		
