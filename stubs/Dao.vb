@@ -3,7 +3,6 @@
 ' holds only the members that BelreRen calls. A column's declared type names its DAO type: BIT
 ' (Yes/No, read as Boolean), SHORT (Integer, read as Short), LONG (Long, read as Integer), DATETIME
 ' (Date); any other is Text. blank.sql beside this file makes a blank LD script file.
-Imports Mono.Data.Sqlite
 
 Namespace Microsoft.Office.Interop.Access.Dao
     Public Enum DataTypeEnum

@@ -1,5 +1,3 @@
-Imports Xunit
-
 ''' <summary>
 ''' The jobs of a folder of script files, through LDCatalog.
 ''' </summary>

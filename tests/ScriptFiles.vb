@@ -1,5 +1,3 @@
-Imports Mono.Data.Sqlite
-
 ''' <summary>
 ''' Makes LD script files for the tests from the stand-in's blank file.
 ''' </summary>

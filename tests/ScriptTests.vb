@@ -1,5 +1,3 @@
-Imports Xunit
-
 ''' <summary>
 ''' The jobs of one script file, through LDScript.
 ''' </summary>
