@@ -59,22 +59,33 @@ Namespace Microsoft.Office.Interop.Access.Dao
         Public Sub Close()
         End Sub
 
-        Friend Function Connect() As SqliteConnection
+        Private Function Connect() As SqliteConnection
             Dim settings As New SqliteConnectionStringBuilder With {.DataSource = m_path, .FailIfMissing = True}
             Dim connection As New SqliteConnection(settings.ToString())
             connection.Open()
             Return connection
         End Function
 
-        Friend Sub Run(ByVal query As String, ByVal ParamArray values() As Object)
+        ''' <summary>
+        ''' Runs a query with its values as @p0, @p1 and on, and returns the rows it gives.
+        ''' </summary>
+        Friend Function Run(ByVal query As String, ByVal ParamArray values() As Object) As List(Of Object())
+            Dim rows As New List(Of Object())
             Using connection = Connect(), command = connection.CreateCommand()
                 command.CommandText = query
                 For i = 0 To values.Length - 1
                     command.Parameters.AddWithValue("@p" & i, values(i))
                 Next
-                command.ExecuteNonQuery()
+                Using reader = command.ExecuteReader()
+                    While reader.Read()
+                        Dim row(reader.FieldCount - 1) As Object
+                        reader.GetValues(row)
+                        rows.Add(row)
+                    End While
+                End Using
             End Using
-        End Sub
+            Return rows
+        End Function
     End Class
 
     Public Class TableDef
@@ -116,21 +127,15 @@ Namespace Microsoft.Office.Interop.Access.Dao
         End Sub
 
         Private Sub Load()
-            Dim found = False
+            ' Each row: cid, name, type and more.
+            Dim columns = m_db.Run("PRAGMA table_info([" & m_table & "])")
             Names.Clear()
             Types.Clear()
-            Using connection = m_db.Connect(), command = connection.CreateCommand()
-                command.CommandText = "PRAGMA table_info([" & m_table & "])"
-                Using reader = command.ExecuteReader()
-                    While reader.Read()
-                        found = True
-                        If CStr(reader("name")) = NoColumns Then Continue While
-                        Names.Add(CStr(reader("name")))
-                        Types.Add(CStr(reader("type")).ToUpperInvariant())
-                    End While
-                End Using
-            End Using
-            If Not found Then Err.Raise(3078, "DAO.Database", "Cannot find the input table or query '" & m_table & "'.")
+            For Each column In columns.Where(Function(c) CStr(c(1)) <> NoColumns)
+                Names.Add(CStr(column(1)))
+                Types.Add(CStr(column(2)).ToUpperInvariant())
+            Next
+            If columns.Count = 0 Then Err.Raise(3078, "DAO.Database", "Cannot find the input table or query '" & m_table & "'.")
         End Sub
 
         Default Public ReadOnly Property Item(ByVal name As String) As Field
@@ -219,19 +224,10 @@ Namespace Microsoft.Office.Interop.Access.Dao
             m_db = db
             m_table = table
             m_fields = New Fields(db, table, Me)
-            Using connection = db.Connect(), command = connection.CreateCommand()
-                command.CommandText = "SELECT rowid, * FROM [" & table & "] ORDER BY rowid"
-                Using reader = command.ExecuteReader()
-                    While reader.Read()
-                        m_rowIds.Add(reader.GetInt64(0))
-                        Dim row(m_fields.Count - 1) As Object
-                        For i = 0 To row.Length - 1
-                            row(i) = Field.AsDaoType(reader.GetValue(i + 1), m_fields.Types(i))
-                        Next
-                        m_rows.Add(row)
-                    End While
-                End Using
-            End Using
+            For Each row In db.Run("SELECT rowid, * FROM [" & table & "] ORDER BY rowid")
+                m_rowIds.Add(CLng(row(0)))
+                m_rows.Add(Enumerable.Range(0, m_fields.Count).Select(Function(i) Field.AsDaoType(row(i + 1), m_fields.Types(i))).ToArray())
+            Next
         End Sub
 
         Public ReadOnly Property Fields() As Fields
