@@ -393,6 +393,7 @@ Err_ReadScriptInfo:
         Call AddFieldToInfoTable()
         Call ChangeDataTypeInVariablesTable()
         Call ChangeDataTypeInSimDataTable()
+        ' Save opens the file anew into m_db and leaves it Nothing, so this one is closed first.
         Call m_db.Close()
         Call Save()
         UpgradeDatabase = True
