@@ -45,7 +45,8 @@ Public Class LDCatalog
 			fl = Dir
 		Loop 
 		' The next file's path replaces a failed file's error, so the errors are gathered and kept.
-		If Len(failures) > 0 Then m_error.SetErrStr(failures)
+		' With none, the last path is cleared and LastError reads "None".
+		If Len(failures) > 0 Then m_error.SetErrStr(failures) Else m_error.Reset_Renamed()
 		
 		Return 0
 		

@@ -31,6 +31,10 @@ Public Class CatalogTests
         Assert.Equal({2S, 1S, 0S}, {catalog.Count(1), catalog.Count(2), catalog.Count(5)})
         Assert.Contains("broken.mdb", catalog.LastError)
         Assert.Contains("LoopTable", catalog.LastError)
+
+        IO.File.Delete(IO.Path.Combine(folder, "broken.mdb"))
+        Assert.Equal(0S, catalog.Initialize(folder))
+        Assert.Equal("None", catalog.LastError)
     End Sub
 
     <Fact> Public Sub ADuplicateUIDFailsUnlessIgnored()
