@@ -467,7 +467,8 @@ UpgradeDatabase_ERROR:
         Call m_error.Reset_Renamed()
         records = m_db.OpenRecordset("Variables")
         i = 0
-        Call records.MoveFirst()
+        ' MoveFirst raises on a table with no rows; then every slot is added below.
+        If Not records.EOF Then Call records.MoveFirst()
         ' Existing rows are overwritten in table order first, then AddNew fills the remaining
         ' slots up to 10. Rows beyond the tenth are left as they are.
         While Not records.EOF And (i <= LDScript.MaxVars)

@@ -55,7 +55,8 @@ Public Class LDScriptLine
         m_data.V_percent = rs.Fields("vPercent").Value
         m_data.A_percent = rs.Fields("aPercent").Value
         m_data.J_percent = rs.Fields("jPercent").Value
-        Comment = rs.Fields("Comment").Value
+        ' A Null comment reads as "".
+        Comment = rs.Fields("Comment").Value & ""
     End Sub
 End Class
 'Collection of loader driver lines in a loader editor application

@@ -16,6 +16,7 @@ Public Class ScriptTests
             3, "Pick", 42, "2.1", True, #1/15/2026#, 1, 100, 2)
         Sql(path, "UPDATE Variables SET Description = @p0, MinValue = @p1, MaxValue = @p2, Value = @p3, InUse = @p4 WHERE ID = 'L3'", "gap", -20, 900, 450, True)
         InsertLine(path, 1, 1, 2, 3, 4, 5, 6, 7, 8, 9, 10, 11, 12, 13, 14, 15, "first")
+        InsertLine(path, 2, 1, 2, 3, 4, 5, 6, 7, 8, 9, 10, 11, 12, 13, 14, 15, Nothing)
         Sql(path, "UPDATE SimData SET OvertravelBond1 = 21, Bond1X = 22, Bond1Y = 23, Bond1Z = 24, Bond1Theta = 25, Bond2X = 26, Bond2Y = 27, Bond2Z = 28, Bond2Theta = 29")
 
         Dim script = Opened(path)
@@ -28,12 +29,12 @@ Public Class ScriptTests
         End With
         Assert.Equal(New LDScript.ScriptVariable With {.VarName = "L3", .Description = "gap", .Min = -20, .Max = 900, .Default_Value = 450, .InUse = 1}, script.Vars(2))
         Assert.Equal(New LDScript.ScriptVariable With {.VarName = "L10", .Description = "none", .Min = 0, .Max = 10000, .Default_Value = 100, .InUse = 0}, script.Vars(9))
-        Assert.Equal(1S, script.ScriptLines.Count)
+        Assert.Equal(2S, script.ScriptLines.Count)
         With script.ScriptLines.GetItem(1).Data
             Assert.Equal({1, 2, 3, 4, 5, 6, 7, 8, 9, 10, 11, 12, 13, 14, 15}, {.RefSel, .Mode, .X, .Y, .Z, .Theta, .ThetaOffset, .RoundingPercent,
                 .RotationType, .Operation, .TearFeed, .UltrasonicPower, .V_percent, .A_percent, .J_percent})
         End With
-        Assert.Equal("first", script.ScriptLines.GetItem(1).Comment)
+        Assert.Equal({"first", ""}, {script.ScriptLines.GetItem(1).Comment, script.ScriptLines.GetItem(2).Comment})
         With script.SimData
             Assert.Equal({21, 22, 23, 24, 25, 26, 27, 28, 29}, {.simOt, .x1, .y1, .z1, .th1, .x2, .y2, .z2, .th2})
         End With
@@ -104,7 +105,9 @@ Public Class ScriptTests
         Assert.Equal({"approach", "bond"}, {script.ScriptLines.GetItem(1).Comment, script.ScriptLines.GetItem(2).Comment})
         Assert.Equal(New LDScript.SimulationStruct With {.simOt = 11, .x1 = 12, .y1 = 13, .z1 = 14, .th1 = 15, .x2 = 16, .y2 = 17, .z2 = 18, .th2 = 19}, script.SimData)
 
-        ' Save again: the lines are written anew, not added to, and only InUse = 1 is stored as in use.
+        ' Save again, into a file whose Variables rows are gone: the lines are written anew, not added
+        ' to, the ten variables are added back, and only InUse = 1 is stored as in use.
+        Sql(path, "DELETE FROM Variables")
         Dim vars As New LDScript.ScriptVarStruct
         vars.Initialize()
         script.GetVarStructure(vars)
@@ -115,6 +118,7 @@ Public Class ScriptTests
         script = Opened(path)
         Assert.Equal(3S, script.ScriptLines.Count)
         Assert.Equal({1, 0}, {script.Vars(0).InUse, script.Vars(1).InUse})
+        Assert.Equal("L10", script.Vars(9).VarName)
 
         Dim missing = IO.Path.Combine(folder, "missing.mdb")
         Assert.Equal(-1S, script.SaveAs(missing))
