@@ -198,7 +198,8 @@ initialized:
 		Dim sl As LDScripts
 		
 		' The first script of a head type creates that type's list. Each script goes into both its
-		' type list and the flat list.
+		' type list and the flat list; the flat list first, so that a UID already loaded under
+		' another head type leaves it out of both.
 		tmp = CStr(s.Info.HeadType)
 		On Error Resume Next
 		sl = m_scriptLists.Item(tmp)
@@ -208,8 +209,8 @@ initialized:
 		End If
 		
 		On Error GoTo hell
-		sl.Add(s)
 		m_scripts.Add(s)
+		sl.Add(s)
 		
 		Exit Sub
 hell: 

@@ -244,9 +244,14 @@ L0:
     Public Sub Add(ByRef script As LDScript)
         ' A duplicate UID raises an error here before either collection changes.
         m_listofNames.Add(script, CStr(script.Info.UID))    'Add onto the collection
-        ' A duplicate name raises an error here after the first collection already holds the
-        ' script, leaving the two lists out of step.
-        m_listofUIDs.Add(script, script.Info.LoopName) 'Also add the name onto the list of names
+        ' A duplicate name raises an error here; the script is taken out of the first collection
+        ' again, so the two lists stay in step.
+        Try
+            m_listofUIDs.Add(script, script.Info.LoopName) 'Also add the name onto the list of names
+        Catch
+            m_listofNames.Remove(CStr(script.Info.UID))
+            Throw
+        End Try
     End Sub
 
     Private Sub Class_Initialize_Renamed()
