@@ -55,6 +55,16 @@ Friend Module ScriptFiles
     End Function
 
     ''' <summary>
+    ''' The variables a script holds, as GetVarStructure hands them to a caller.
+    ''' </summary>
+    Function LoadedVars(ByVal script As LDScript) As LDScript.ScriptVarStruct
+        Dim vars As New LDScript.ScriptVarStruct
+        vars.Initialize()
+        script.GetVarStructure(vars)
+        Return vars
+    End Function
+
+    ''' <summary>
     ''' A script saved through LDScript's setters: L1 in use from 0 to 1000 with 500, two lines and
     ''' sim data 11 to 19.
     ''' </summary>
@@ -69,9 +79,7 @@ Friend Module ScriptFiles
         info.ReleasedDate = CStr(#1/15/2026#)
         info.NumberofPoints = 2
         script.SetScriptInfo(info)
-        Dim vars As New LDScript.ScriptVarStruct
-        vars.Initialize()
-        script.GetVarStructure(vars)
+        Dim vars = LoadedVars(script)
         vars.Vars(0) = New LDScript.ScriptVariable With {.VarName = "L1", .Description = "speed", .Min = 0, .Max = 1000, .Default_Value = 500, .InUse = 1}
         script.SetVars(vars)
         script.SetSimData(New LDScript.SimulationStruct With {.simOt = 11, .x1 = 12, .y1 = 13, .z1 = 14, .th1 = 15, .x2 = 16, .y2 = 17, .z2 = 18, .th2 = 19})

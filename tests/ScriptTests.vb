@@ -108,9 +108,7 @@ Public Class ScriptTests
         ' Save again, into a file whose Variables rows are gone: the lines are written anew, not added
         ' to, the ten variables are added back, and only InUse = 1 is stored as in use.
         Sql(path, "DELETE FROM Variables")
-        Dim vars As New LDScript.ScriptVarStruct
-        vars.Initialize()
-        script.GetVarStructure(vars)
+        Dim vars = LoadedVars(script)
         vars.Vars(1).InUse = 2
         script.SetVars(vars)
         script.ScriptLines.Add(NewLine(300, "lift"))
@@ -139,13 +137,6 @@ Public Class ScriptTests
         Assert.Equal(1S, script.ScriptLines.Count)
         Assert.Equal(7, script.ScriptLines.GetItem(1).Data.X)
     End Sub
-
-    Private Shared Function LoadedVars(ByVal script As LDScript) As LDScript.ScriptVarStruct
-        Dim vars As New LDScript.ScriptVarStruct
-        vars.Initialize()
-        script.GetVarStructure(vars)
-        Return vars
-    End Function
 
     <Fact> Public Sub ValidateAcceptsASetWithinTheLoadedRanges()
         Dim script = Opened(MakeScript(folder, "Pick", 1))
