@@ -168,17 +168,17 @@ Public Class LDScripts
     ''' <summary>
     ''' Keyed by CStr(UID); FindID relies on this key.
     ''' </summary>
-    Private m_listofNames As Collection
+    Private m_listofUIDs As Collection
     ''' <summary>
     ''' Keyed by LoopName.
     ''' </summary>
-    Private m_listofUIDs As Collection     'List of UIDs
+    Private m_listofNames As Collection     'List of names
 
     Public ReadOnly Property Count() As Short
         Get
             ' Only Count guards against the list being Nothing.
-            If Not m_listofNames Is Nothing Then
-                Count = m_listofNames.Count 'Return the number of items in the list
+            If Not m_listofUIDs Is Nothing Then
+                Count = m_listofUIDs.Count 'Return the number of items in the list
             Else
                 Count = 0                    'Don't have a list yet
             End If
@@ -189,7 +189,7 @@ Public Class LDScripts
             Dim s As String
             s = "" ' Empty string to start off
             Dim val As LDScript
-            For Each val In m_listofNames
+            For Each val In m_listofUIDs
                 ' For example, names A and B give "A|B". An empty list gives "".
                 s = s & val.Info.LoopName & "|" 'Add this guy's name and a seperator to the list
             Next val
@@ -206,8 +206,8 @@ Public Class LDScripts
     Public ReadOnly Property Item(ByVal index As Short) As LDScript
         Get
             ' This part allows us to index into here using numbers.
-            If index <= m_listofNames.Count And index > 0 Then
-                Item = m_listofNames.Item(index)
+            If index <= m_listofUIDs.Count And index > 0 Then
+                Item = m_listofUIDs.Item(index)
             Else
                 Item = Nothing
             End If
@@ -220,7 +220,7 @@ Public Class LDScripts
         Get
             ' Indexing into here using the loop name.
             Dim val As LDScript
-            For Each val In m_listofNames
+            For Each val In m_listofUIDs
                 If val.Info.LoopName = LoopName Then
                     FindName = val
                     Exit Property
@@ -235,7 +235,7 @@ Public Class LDScripts
             On Error GoTo L0
             ' The key must be built the same way as in Add. A missing key raises an error, which
             ' is turned into Nothing.
-            FindID = m_listofNames.Item(CStr(UID))
+            FindID = m_listofUIDs.Item(CStr(UID))
             Exit Property
 L0:
             FindID = Nothing
@@ -243,20 +243,20 @@ L0:
     End Property
     Public Sub Add(ByRef script As LDScript)
         ' A duplicate UID raises an error here before either collection changes.
-        m_listofNames.Add(script, CStr(script.Info.UID))    'Add onto the collection
+        m_listofUIDs.Add(script, CStr(script.Info.UID))    'Add onto the collection
         ' A duplicate name raises an error here; the script is taken out of the first collection
         ' again, so the two lists stay in step.
         Try
-            m_listofUIDs.Add(script, script.Info.LoopName) 'Also add the name onto the list of names
+            m_listofNames.Add(script, script.Info.LoopName) 'Also add the name onto the list of names
         Catch
-            m_listofNames.Remove(CStr(script.Info.UID))
+            m_listofUIDs.Remove(CStr(script.Info.UID))
             Throw
         End Try
     End Sub
 
     Private Sub Class_Initialize_Renamed()
-        m_listofNames = New Collection
         m_listofUIDs = New Collection
+        m_listofNames = New Collection
     End Sub
     Public Sub New()
         MyBase.New()
@@ -266,24 +266,24 @@ L0:
     Private Sub RemoveAll()
         Dim i As Object
         Dim val As LDScript
-        For Each val In m_listofNames
-            'access to the component because it is in another class make sure they kill it
-            val = Nothing
-        Next val
         For Each val In m_listofUIDs
             'access to the component because it is in another class make sure they kill it
             val = Nothing
         Next val
-        For i = 1 To m_listofNames.Count
-            m_listofNames.Remove(1)
-        Next i
+        For Each val In m_listofNames
+            'access to the component because it is in another class make sure they kill it
+            val = Nothing
+        Next val
         For i = 1 To m_listofUIDs.Count
             m_listofUIDs.Remove(1)
+        Next i
+        For i = 1 To m_listofNames.Count
+            m_listofNames.Remove(1)
         Next i
     End Sub
     Private Sub Class_Terminate_Renamed()
         RemoveAll()
-        m_listofNames = Nothing
         m_listofUIDs = Nothing
+        m_listofNames = Nothing
     End Sub
 End Class
