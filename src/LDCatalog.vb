@@ -28,7 +28,7 @@ Public Class LDCatalog
 		
 		' Any error raised while loading, including a duplicate UID from AddScript, jumps here.
 		' Loading then stops and the function returns -1.
-		On Error GoTo initialized
+		On Error GoTo Initialize_Error
 		m_scriptLists = New Collection
 		m_scripts = New LDScripts
 		
@@ -36,8 +36,8 @@ Public Class LDCatalog
 		m_error.SetErrStr(fl)
 		
 		Do While fl <> ""
-			' The path being loaded is stored first, so the message built at initialized names the
-			' file that failed.
+			' The path being loaded is stored first, so the message built at Initialize_Error names
+			' the file that failed.
 			m_error.SetErrStr((path & "\" & fl))
 			If ProcessFile((path & "\" & fl)) <> 0 Then failures = failures & m_error.ErrMsg & vbCrLf
 			' Dir without arguments continues the search started above and returns "" after the
@@ -50,7 +50,7 @@ Public Class LDCatalog
 		
 		Return 0
 		
-initialized:
+Initialize_Error:
 		
 		m_error.SetErrStr(("Failed to Initialize " & path & ". " & m_error.ErrMsg))
 		Return - 1
@@ -208,12 +208,12 @@ initialized:
 			m_scriptLists.Add(sl, tmp)
 		End If
 		
-		On Error GoTo hell
+		On Error GoTo AddScript_Error
 		m_scripts.Add(s)
 		sl.Add(s)
 		
 		Exit Sub
-hell: 
+AddScript_Error: 
 		' With duplicates ignored, the error is dropped. Otherwise it goes back through
 		' ProcessFile into the handler in Initialize.
 		If Not m_ignoreDuplicates Then

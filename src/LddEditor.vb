@@ -232,12 +232,12 @@ Public Class LDScripts
     Public ReadOnly Property FindID(ByVal UID As Integer) As LDScript
         Get
             ' Indexing into here using the UID.
-            On Error GoTo L0
+            On Error GoTo FindID_Error
             ' The key must be built the same way as in Add. A missing key raises an error, which
             ' is turned into Nothing.
             FindID = m_listofUIDs.Item(CStr(UID))
             Exit Property
-L0:
+FindID_Error:
             FindID = Nothing
         End Get
     End Property
