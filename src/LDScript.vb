@@ -511,7 +511,7 @@ Err_WriteVariables:
     Private Sub convertVariables()
         Dim i As Short
 
-        For i = 0 To 9
+        For i = 0 To LDScript.MaxVars
             m_variables(i).Max = convertValue(m_variables(i).Max)
             m_variables(i).Min = convertValue(m_variables(i).Min)
             m_variables(i).Default_Value = convertValue(m_variables(i).Default_Value)
