@@ -140,7 +140,7 @@ GetVar_Error:
         OpenScript = Ret_OK
         Exit Function
 Open_Error:
-        Call m_error.SetErrStr("Error Opening " & CStr(FileName) & ". " & Err.Description & vbCrLf & m_error.ErrMsg)
+        Call m_error.SetErrStr("Error Opening " & FileName & ". " & Err.Description & vbCrLf & m_error.ErrMsg)
         If Not (m_db Is Nothing) Then
             Call m_db.Close()
             m_db = Nothing
@@ -195,12 +195,10 @@ Save_ERROR:
         'Assuming Loop table exists, and starts empty
         On Error GoTo Err_WriteScriptContent
         Dim records As Recordset
-        Dim cmds As String
 
         Call m_error.Reset_Renamed()
         ' Rows are cleared first so the table ends up holding exactly the current script lines.
-        cmds = "DELETE * FROM LoopTable;"
-        Call m_db.Execute(cmds)
+        Call m_db.Execute("DELETE * FROM LoopTable;")
         records = m_db.OpenRecordset("LoopTable")
         Call m_scriptLines.WriteData(records)
         Call records.Close()
@@ -277,16 +275,16 @@ Err_WriteSimData:
         Call m_error.Reset_Renamed()
         On Error GoTo Err_ReadSimData
         records = m_db.OpenRecordset("SimData")
-        ' A Null column cannot be cast to Integer, so it raises and fails the read.
-        m_simData.simOt = CType(records.Fields("OvertravelBond1").Value, Integer)
-        m_simData.x1 = CType(records.Fields("Bond1X").Value, Integer)
-        m_simData.y1 = CType(records.Fields("Bond1Y").Value, Integer)
-        m_simData.z1 = CType(records.Fields("Bond1Z").Value, Integer)
-        m_simData.th1 = CType(records.Fields("Bond1Theta").Value, Integer)
-        m_simData.x2 = CType(records.Fields("Bond2X").Value, Integer)
-        m_simData.y2 = CType(records.Fields("Bond2Y").Value, Integer)
-        m_simData.z2 = CType(records.Fields("Bond2Z").Value, Integer)
-        m_simData.th2 = CType(records.Fields("Bond2Theta").Value, Integer)
+        ' A Null column cannot be converted to Integer, so it raises and fails the read.
+        m_simData.simOt = records.Fields("OvertravelBond1").Value
+        m_simData.x1 = records.Fields("Bond1X").Value
+        m_simData.y1 = records.Fields("Bond1Y").Value
+        m_simData.z1 = records.Fields("Bond1Z").Value
+        m_simData.th1 = records.Fields("Bond1Theta").Value
+        m_simData.x2 = records.Fields("Bond2X").Value
+        m_simData.y2 = records.Fields("Bond2Y").Value
+        m_simData.z2 = records.Fields("Bond2Z").Value
+        m_simData.th2 = records.Fields("Bond2Theta").Value
         Call records.Close()
         records = Nothing
         ReadSimData = Ret_OK
@@ -485,7 +483,7 @@ UpgradeDatabase_ERROR:
                 Call .Update()
                 Call .MoveNext()
             End With
-            i = CType(i + 1, Short)
+            i += 1
         End While
         While i <= LDScript.MaxVars
             With records
@@ -498,7 +496,7 @@ UpgradeDatabase_ERROR:
                 .Fields("InUse").Value = (m_variables(i).InUse = 1)
                 Call .Update()
             End With
-            i = CType(i + 1, Short)
+            i += 1
         End While
         Call records.Close()
         WriteVariables = Ret_OK
@@ -530,17 +528,17 @@ Err_WriteVariables:
         ' matching row keep their current values.
         While (Not records.EOF) And (i <= LDScript.MaxVars)
             With records
-                m_variables(i).VarName = CType(.Fields("ID").Value, String)
-                m_variables(i).Description = CType(.Fields("Description").Value, String)
-                m_variables(i).Min = CType(.Fields("MinValue").Value, Integer)
-                m_variables(i).Max = CType(.Fields("MaxValue").Value, Integer)
+                m_variables(i).VarName = .Fields("ID").Value
+                m_variables(i).Description = .Fields("Description").Value
+                m_variables(i).Min = .Fields("MinValue").Value
+                m_variables(i).Max = .Fields("MaxValue").Value
                 m_variables(i).Default_Value = .Fields("Value").Value
                 If .Fields("InUse").Value = True Then
                     m_variables(i).InUse = 1
                 Else
                     m_variables(i).InUse = 0
                 End If
-                i = CType(i + 1, Short)
+                i += 1
                 Call records.MoveNext()
             End With
         End While
@@ -601,7 +599,7 @@ Err_ReadVariables:
     Private Function convertValue(ByRef oldValue As Integer) As Integer
         Dim marker As Integer
 
-        marker = CType(MARKER_VALUE / m_info.ScalingFactor, Integer)
+        marker = MARKER_VALUE / m_info.ScalingFactor
         convertValue = oldValue
         If (oldValue < marker) Then
             convertValue = oldValue * m_info.ScalingFactor
@@ -715,7 +713,7 @@ Err_ReadVariables:
         m_info.ScalingFactor = 100 'Assume that all lds's not read are scaled...
         m_info.ScriptType = 0 ' Standard LDS
         For i = 0 To LDScript.MaxVars
-            m_variables(i).VarName = "L" & CType(i + 1, String)
+            m_variables(i).VarName = "L" & (i + 1)
             m_variables(i).Description = "none"
             m_variables(i).InUse = 0
             m_variables(i).Max = 100 * Info.ScalingFactor
