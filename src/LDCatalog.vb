@@ -95,14 +95,12 @@ Initialize_Error:
 	Public ReadOnly Property Count(ByVal HeadType As Short) As Short
 		Get
 			
-			Dim tmp As String
 			Dim sl As LDScripts
 			
 			' Lists are keyed by the head type as a decimal string, so 5 becomes "5". A missing
 			' key raises an error, which is read as a count of 0.
-			tmp = CStr(HeadType)
 			On Error Resume Next
-			sl = m_scriptLists.Item(tmp)
+			sl = m_scriptLists.Item(CStr(HeadType))
 			
 			If Err.Number = 0 Then
 				Count = sl.Count
@@ -153,12 +151,10 @@ Initialize_Error:
 	
 	Public Function FindList(ByVal HeadType As Short) As LDScripts
 		
-		Dim tmp As String
 		Dim sl As LDScripts
 		
 		On Error Resume Next
-		tmp = CStr(HeadType)
-		sl = m_scriptLists.Item(tmp)
+		sl = m_scriptLists.Item(CStr(HeadType))
 		
 		If Err.Number = 0 Then
 			FindList = sl
